@@ -281,13 +281,14 @@ Public Class ImpresoraService
 			' These CORS headers let a browser-based caller on another origin reach the service.
 			response.Headers.Add("Access-Control-Allow-Origin", "*")
 			response.Headers.Add("Access-Control-Allow-Methods", "GET, POST, OPTIONS")
-			response.Headers.Add("Access-Control-Allow-Headers", "Content-Type")
+			response.Headers.Add("Access-Control-Allow-Headers", "Content-Type, Authorization")
 
-			' Preflight requests are answered with no body and without checking the token.
+			' Preflight requests are answered with no body and without checking the token. Exit Try
+			' still reaches the re-arm below.
 			If request.HttpMethod = "OPTIONS" Then
 				response.StatusCode = 200
 				response.Close()
-				Return
+				Exit Try
 			End If
 
 			Dim responseBody As String = EjecutarComando(request)
