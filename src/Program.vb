@@ -7,6 +7,7 @@ Public Class Program
     Private Shared baseUrl As String = "http://localhost:7035/"
     Private Shared mutex As Mutex = Nothing
     Private Shared mutexName As String = "Global\HelperPrinterPNPService_Mutex"
+    Private Shared terminacion As PosixSignalRegistration = Nothing
 
     <STAThread>
     Public Shared Sub Main()
@@ -21,6 +22,8 @@ Public Class Program
             Return
         End If
 
+        ' Set once Main's Finally has run, so a termination signal can wait for it.
+        Dim detenido As New ManualResetEvent(False)
         Try
             service = New ImpresoraService(baseUrl)
             service.Start()
@@ -32,6 +35,7 @@ Public Class Program
             AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(sender As Object, e As EventArgs)
                                                                 isRunning = False
                                                                 waitHandle.Set()
+                                                                detenido.WaitOne()
                                                             End Sub
             AddHandler Console.CancelKeyPress, Sub(sender As Object, e As ConsoleCancelEventArgs)
                                                    ' Cancelling Ctrl+C keeps the process alive, so Main
@@ -40,8 +44,14 @@ Public Class Program
                                                    isRunning = False
                                                    waitHandle.Set()
                                                End Sub
+            ' SIGTERM does not raise ProcessExit, so it is cancelled here like Ctrl+C.
+            terminacion = PosixSignalRegistration.Create(PosixSignal.SIGTERM, Sub(contexto As PosixSignalContext)
+                                                                                  contexto.Cancel = True
+                                                                                  isRunning = False
+                                                                                  waitHandle.Set()
+                                                                              End Sub)
 
-            ' Blocks Main until either handler signals.
+            ' Blocks Main until a handler signals.
             waitHandle.WaitOne()
 
         Catch ex As Exception
@@ -56,6 +66,7 @@ Public Class Program
                 mutex.Dispose()
             End If
             EscribirLog("Servicio detenido")
+            detenido.Set()
         End Try
     End Sub
 

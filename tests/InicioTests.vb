@@ -5,22 +5,25 @@ Public Class InicioTests
         Return Process.Start(New ProcessStartInfo("dotnet", programa) With {.WorkingDirectory = carpeta})
     End Function
 
+    ' Waits until the service answers health, and returns its status.
+    Private Shared Function Salud(cliente As HttpClient) As String
+        For intento = 1 To 50
+            Try
+                Return CStr(JObject.Parse(cliente.GetStringAsync("http://localhost:7035/api/impresoraPNP/health").Result)("status"))
+            Catch ex As AggregateException
+                Threading.Thread.Sleep(200)
+            End Try
+        Next
+        Return Nothing
+    End Function
+
     <Fact>
     Public Sub UnaSolaInstanciaAtiendeYSeDetiene()
         Dim carpeta = Directory.CreateTempSubdirectory().FullName
         Dim primero = Iniciar(carpeta)
         Try
             Using cliente As New HttpClient With {.Timeout = TimeSpan.FromSeconds(5)}
-                Dim salud As JObject = Nothing
-                For intento = 1 To 50
-                    Try
-                        salud = JObject.Parse(cliente.GetStringAsync("http://localhost:7035/api/impresoraPNP/health").Result)
-                        Exit For
-                    Catch ex As AggregateException
-                        Threading.Thread.Sleep(200)
-                    End Try
-                Next
-                Assert.Equal("healthy", CStr(salud?("status")))
+                Assert.Equal("healthy", Salud(cliente))
 
                 Dim segundo = Iniciar(carpeta)
                 Assert.True(segundo.WaitForExit(5000))
@@ -33,9 +36,26 @@ Public Class InicioTests
                 Dim respuesta = cliente.Send(pedido).Content.ReadAsStringAsync().Result
                 Assert.Equal("{""Success"":true,""mensaje"":""Deteniendo servicio...""}", respuesta)
                 Assert.True(primero.WaitForExit(5000))
+                Assert.EndsWith("Servicio detenido", File.ReadAllLines(Path.Combine(carpeta, "HelperPrinterPNPService.log")).Last())
             End Using
         Finally
             If Not primero.HasExited Then primero.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SigtermDetieneElServicio()
+        Dim carpeta = Directory.CreateTempSubdirectory().FullName
+        Dim proceso = Iniciar(carpeta)
+        Try
+            Using cliente As New HttpClient With {.Timeout = TimeSpan.FromSeconds(5)}
+                Assert.Equal("healthy", Salud(cliente))
+            End Using
+            Process.Start("sh", {"-c", $"kill -TERM {proceso.Id}"}).WaitForExit()
+            Assert.True(proceso.WaitForExit(5000))
+            Assert.EndsWith("Servicio detenido", File.ReadAllLines(Path.Combine(carpeta, "HelperPrinterPNPService.log")).Last())
+        Finally
+            If Not proceso.HasExited Then proceso.Kill()
         End Try
     End Sub
 End Class
