@@ -12,9 +12,10 @@ Public Class ImpresoraService
 	#Region "Declaraciones"
 
 	''' <summary>
-	''' Compared directly against the Authorization header value.
+	''' Compared directly against the Authorization header value. Read from the environment
+	''' variable HELPERPRINTERPNP_TOKEN at start, or the placeholder below when it is not set.
 	''' </summary>
-	Private Shared ReadOnly SecurityToken As String = "YOUR-SECURITY-TOKEN"
+	Private Shared ReadOnly SecurityToken As String = If(Environment.GetEnvironmentVariable("HELPERPRINTERPNP_TOKEN"), "YOUR-SECURITY-TOKEN")
 
 	''' <summary>
 	''' Every DLL function takes and returns strings. A result of "OK" is treated as success, and

@@ -1,8 +1,11 @@
-' Starts the built program as its own process, on its own port 7035, in a folder of its own.
+' Starts the built program as its own process, on its own port 7035, in a folder of its own, with
+' a token of its own.
 Public Class InicioTests
     Private Shared Function Iniciar(carpeta As String) As Process
         Dim programa = Path.Combine(AppContext.BaseDirectory, "HelperPrinterPNPService.dll")
-        Return Process.Start(New ProcessStartInfo("dotnet", programa) With {.WorkingDirectory = carpeta})
+        Dim inicio As New ProcessStartInfo("dotnet", programa) With {.WorkingDirectory = carpeta}
+        inicio.Environment("HELPERPRINTERPNP_TOKEN") = "token-de-prueba"
+        Return Process.Start(inicio)
     End Function
 
     ' Waits until the service answers health, and returns its status.
@@ -32,7 +35,7 @@ Public Class InicioTests
                 Assert.EndsWith($"Servicio iniciado en http://localhost:7035/ - PID: {primero.Id}", log(0))
 
                 Dim pedido As New HttpRequestMessage(HttpMethod.Get, "http://localhost:7035/api/impresoraPNP/detener")
-                pedido.Headers.TryAddWithoutValidation("Authorization", "YOUR-SECURITY-TOKEN")
+                pedido.Headers.TryAddWithoutValidation("Authorization", "token-de-prueba")
                 Dim respuesta = cliente.Send(pedido).Content.ReadAsStringAsync().Result
                 Assert.Equal("{""Success"":true,""mensaje"":""Deteniendo servicio...""}", respuesta)
                 Assert.True(primero.WaitForExit(5000))
