@@ -274,10 +274,11 @@ Public Class ImpresoraService
 			Return
 		End If
 
+		Dim response As HttpListenerResponse = Nothing
 		Try
 			Dim context As HttpListenerContext = httpListener.EndGetContext(asyncResult)
 			Dim request As HttpListenerRequest = context.Request
-			Dim response As HttpListenerResponse = context.Response
+			response = context.Response
 
 			' These CORS headers let a browser-based caller on another origin reach the service.
 			response.Headers.Add("Access-Control-Allow-Origin", "*")
@@ -306,6 +307,7 @@ Public Class ImpresoraService
 			' Swallowing the exception here lets execution reach the re-arm below. If it
 			' propagated, one bad request would end all further accepts.
 			Console.WriteLine(String.Format("Error en solicitud: {0}", ex.Message))
+			If response IsNot Nothing Then response.Abort()
 		End Try
 
 		If Me.isRunning AndAlso httpListener.IsListening Then
