@@ -22,7 +22,7 @@ Public Class Program
             Return
         End If
 
-        ' Set once Main's Finally has run, so a termination signal can wait for it.
+        ' Set once Main's Finally has run, so ProcessExit (as on Environment.Exit) can wait for it.
         Dim detenido As New ManualResetEvent(False)
         Try
             service = New ImpresoraService(baseUrl)
